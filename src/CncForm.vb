@@ -23,13 +23,15 @@ Public Class CncForm
         MinimumSize = New Size(1000, 650)
         Font = New Font("Segoe UI", 9.0F)
 
-        Dim split As New SplitContainer() With {.Dock = DockStyle.Fill, .SplitterDistance = 365, .FixedPanel = FixedPanel.Panel1}
+        Dim split As New SplitContainer() With {.Dock = DockStyle.Fill, .FixedPanel = FixedPanel.Panel1}
         Controls.Add(split)
+        ' Set once the container is docked in the form and has its size, or it would be cut down.
+        split.SplitterDistance = 365
 
         Dim left As New Panel() With {.Dock = DockStyle.Fill, .AutoScroll = True, .Padding = New Padding(12)}
         split.Panel1.Controls.Add(left)
 
-        Dim layout As New TableLayoutPanel() With {.Dock = DockStyle.Top, .AutoSize = True, .ColumnCount = 2, .Padding = New Padding(0, 0, 4, 0)}
+        Dim layout As New TableLayoutPanel() With {.Dock = DockStyle.Top, .AutoSize = True, .ColumnCount = 2, .RowCount = 1, .Padding = New Padding(0, 0, 4, 0)}
         layout.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 58))
         layout.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 42))
         left.Controls.Add(layout)
@@ -63,6 +65,7 @@ Public Class CncForm
             .Margin = New Padding(3, 15, 3, 15)
         }
         layout.Controls.Add(warning, 0, layout.RowCount)
+        layout.RowCount += 1
         layout.SetColumnSpan(warning, 2)
 
         AddAction(layout, "Genera percorsi", AddressOf GenerateClick)
@@ -320,7 +323,7 @@ Public NotInheritable Class CncGenerator
         Validate(o)
         If points Is Nothing OrElse points.Count = 0 Then Throw New ArgumentException("Percorso vuoto.")
         ' NaN or infinite coordinates would be written as text that is not valid G-code.
-        If points.Any(Function(p) Not Double.IsFinite(p.X) OrElse Not Double.IsFinite(p.Y) OrElse Not Double.IsFinite(p.Z)) Then
+        If points.Any(Function(p) Double.IsNaN(p.X) OrElse Double.IsInfinity(p.X) OrElse Double.IsNaN(p.Y) OrElse Double.IsInfinity(p.Y) OrElse Double.IsNaN(p.Z) OrElse Double.IsInfinity(p.Z)) Then
             Throw New ArgumentException("Coordinate non finite.")
         End If
         Dim g As New StringBuilder()

@@ -1,0 +1,26 @@
+''' <summary>
+''' Reaches a window's controls as a user sees them, and gives the example rows of the main window.
+''' </summary>
+Module Ui
+    Function Find(Of T As Control)(root As Control, Optional match As Func(Of T, Boolean) = Nothing) As List(Of T)
+        Dim found As New List(Of T)()
+        For Each child As Control In root.Controls
+            Dim typed = TryCast(child, T)
+            If typed IsNot Nothing AndAlso (match Is Nothing OrElse match(typed)) Then found.Add(typed)
+            found.AddRange(Find(child, match))
+        Next
+        Return found
+    End Function
+
+    Sub Press(root As Control, caption As String)
+        Find(Of Button)(root, Function(b) b.Text = caption).Single().PerformClick()
+        Application.DoEvents()
+    End Sub
+
+    Function ExamplePieces() As List(Of Piece)
+        Return New List(Of Piece) From {
+            New Piece With {.Code = "A", .Width = 600, .Height = 400, .Number = 2},
+            New Piece With {.Code = "B", .Width = 500, .Height = 300, .Number = 3},
+            New Piece With {.Code = "C", .Width = 300, .Height = 200, .Number = 4}}
+    End Function
+End Module
