@@ -40,10 +40,6 @@ Public Class CncGeneratorTests
 
     Private Shared ReadOnly Piece As New Placement With {.Code = "A", .X = 10, .Y = 10, .Width = 100, .Height = 50}
 
-    Private Shared Function Message(run As Action) As String
-        Return Assert.Throws(Of ArgumentException)(run).Message
-    End Function
-
     <Fact>
     Public Sub FromSheet_OffsetsByTheRadiusAndClipsTheLastPassToTheDepth()
         Dim points = CncGenerator.FromSheet(Sheet(Piece), 200, 100, New CncOptions With {.FinalDepth = 3, .StepDown = 1.3})

@@ -38,12 +38,11 @@ Public Class OptimizerTests
 
     <Fact>
     Public Sub Run_RejectsBadInputWithItsMessage()
-        Dim message = Function(run As Action) Assert.Throws(Of ArgumentException)(run).Message
-        Assert.Equal("Dimensioni del pannello, margini o spessore di taglio non validi.", message(Sub() Optimizer.Run(One(10, 10), 100, 100, 3, 50)))
-        Assert.Equal("Inserire almeno un sottopannello.", message(Sub() Optimizer.Run(New List(Of Piece)(), 100, 100, 3, 0)))
-        Assert.Equal("Dimensioni o quantità dei sottopannelli non valide.", message(Sub() Optimizer.Run(One(10, 10, 0), 100, 100, 3, 0)))
-        Assert.Equal("Almeno un sottopannello non entra nella lastra, neppure ruotandolo.", message(Sub() Optimizer.Run(One(95, 95), 100, 100, 3, 5)))
-        Assert.Equal("Massimo 10.000 pezzi per elaborazione.", message(Sub() Optimizer.Run(One(10, 10, 10001), 100, 100, 3, 0)))
+        Assert.Equal("Dimensioni del pannello, margini o spessore di taglio non validi.", Message(Sub() Optimizer.Run(One(10, 10), 100, 100, 3, 50)))
+        Assert.Equal("Inserire almeno un sottopannello.", Message(Sub() Optimizer.Run(New List(Of Piece)(), 100, 100, 3, 0)))
+        Assert.Equal("Dimensioni o quantità dei sottopannelli non valide.", Message(Sub() Optimizer.Run(One(10, 10, 0), 100, 100, 3, 0)))
+        Assert.Equal("Almeno un sottopannello non entra nella lastra, neppure ruotandolo.", Message(Sub() Optimizer.Run(One(95, 95), 100, 100, 3, 5)))
+        Assert.Equal("Massimo 10.000 pezzi per elaborazione.", Message(Sub() Optimizer.Run(One(10, 10, 10001), 100, 100, 3, 0)))
     End Sub
 
     <Fact>

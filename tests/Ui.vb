@@ -1,5 +1,6 @@
 ''' <summary>
-''' Reaches a window's controls as a user sees them, and gives the example rows of the main window.
+''' Reaches a window's controls as a user sees them, reads a refusal's message and gives the example
+''' rows of the main window.
 ''' </summary>
 Module Ui
     Function Find(Of T As Control)(root As Control, Optional match As Func(Of T, Boolean) = Nothing) As List(Of T)
@@ -16,6 +17,10 @@ Module Ui
         Find(Of Button)(root, Function(b) b.Text = caption).Single().PerformClick()
         Application.DoEvents()
     End Sub
+
+    Function Message(run As Action) As String
+        Return Assert.Throws(Of ArgumentException)(run).Message
+    End Function
 
     Function ExamplePieces() As List(Of Piece)
         Return New List(Of Piece) From {
