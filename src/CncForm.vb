@@ -163,7 +163,12 @@ Public Class CncForm
             dialog.FileName = "pannello_" & (sheetBox.SelectedIndex + 1).ToString() & ".nc"
             If dialog.ShowDialog(Me) = DialogResult.OK Then
                 ' No BOM is written, so the file starts directly with the G-code header.
-                IO.File.WriteAllText(dialog.FileName, generated, New UTF8Encoding(False))
+                Try
+                    IO.File.WriteAllText(dialog.FileName, generated, New UTF8Encoding(False))
+                Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is UnauthorizedAccessException
+                    ' A locked or read-only file is reported instead of ending the program.
+                    MessageBox.Show(ex.Message, "Salva G-code .nc", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                End Try
             End If
         End Using
     End Sub
@@ -177,7 +182,12 @@ Public Class CncForm
             dialog.Filter = "CSV (*.csv)|*.csv"
             dialog.FileName = "percorso_pannello_" & (sheetBox.SelectedIndex + 1).ToString() & ".csv"
             If dialog.ShowDialog(Me) = DialogResult.OK Then
-                IO.File.WriteAllText(dialog.FileName, CncGenerator.Csv(points), New UTF8Encoding(True))
+                Try
+                    IO.File.WriteAllText(dialog.FileName, CncGenerator.Csv(points), New UTF8Encoding(True))
+                Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is UnauthorizedAccessException
+                    ' A locked or read-only file is reported instead of ending the program.
+                    MessageBox.Show(ex.Message, "Esporta coordinate CSV", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                End Try
             End If
         End Using
     End Sub

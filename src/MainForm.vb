@@ -320,24 +320,29 @@ Public Class MainForm
         End If
         Using dialog As New SaveFileDialog() With {.Filter = "File CSV (*.csv)|*.csv", .FileName = "piano_taglio.csv"}
             If dialog.ShowDialog() <> DialogResult.OK Then Return
-            ' The BOM marks the file as UTF-8 for readers that check it.
-            Using w As New StreamWriter(dialog.FileName, False, New UTF8Encoding(True))
-                ' Semicolon-separated. Numbers use invariant culture so the decimal point is
-                ' always '.', and ';' in codes becomes '_'.
-                w.WriteLine("Pannello;Codice;X_mm;Y_mm;Larghezza_mm;Altezza_mm;Ruotato")
-                For i = 0 To result.Sheets.Count - 1
-                    For Each placed In result.Sheets(i).Placements
-                        w.WriteLine(String.Join(";", {
-                            (i + 1).ToString(),
-                            placed.Code.Replace(";", "_"),
-                            placed.X.ToString(Globalization.CultureInfo.InvariantCulture),
-                            placed.Y.ToString(Globalization.CultureInfo.InvariantCulture),
-                            placed.Width.ToString(Globalization.CultureInfo.InvariantCulture),
-                            placed.Height.ToString(Globalization.CultureInfo.InvariantCulture),
-                            If(placed.Rotated, "SI", "NO")}))
+            Try
+                ' The BOM marks the file as UTF-8 for readers that check it.
+                Using w As New StreamWriter(dialog.FileName, False, New UTF8Encoding(True))
+                    ' Semicolon-separated. Numbers use invariant culture so the decimal point is
+                    ' always '.', and ';' in codes becomes '_'.
+                    w.WriteLine("Pannello;Codice;X_mm;Y_mm;Larghezza_mm;Altezza_mm;Ruotato")
+                    For i = 0 To result.Sheets.Count - 1
+                        For Each placed In result.Sheets(i).Placements
+                            w.WriteLine(String.Join(";", {
+                                (i + 1).ToString(),
+                                placed.Code.Replace(";", "_"),
+                                placed.X.ToString(Globalization.CultureInfo.InvariantCulture),
+                                placed.Y.ToString(Globalization.CultureInfo.InvariantCulture),
+                                placed.Width.ToString(Globalization.CultureInfo.InvariantCulture),
+                                placed.Height.ToString(Globalization.CultureInfo.InvariantCulture),
+                                If(placed.Rotated, "SI", "NO")}))
+                        Next
                     Next
-                Next
-            End Using
+                End Using
+            Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException
+                ' A locked or read-only file is reported instead of ending the program.
+                MessageBox.Show(ex.Message, "Esporta CSV", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            End Try
         End Using
     End Sub
 

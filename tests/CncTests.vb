@@ -31,6 +31,24 @@ Public Class CncFormTests
             Assert.Empty(Preview(form))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub Salva_WritesGcodeAndCsvAndReportsALockedFile()
+        Dim path = IO.Path.GetTempFileName()
+        Using form As New CncForm(Optimizer.Run(ExamplePieces(), 2000, 1000, 3, 1.5), 3)
+            form.Show()
+            Press(form, "Genera percorsi")
+            Using locked As New IO.FileStream(path, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None)
+                Assert.Contains("Salva G-code .nc", SaveAs(form, "Salva G-code .nc", path))
+                Assert.Contains("Esporta coordinate CSV", SaveAs(form, "Esporta coordinate CSV", path))
+            End Using
+            SaveAs(form, "Salva G-code .nc", path)
+            Assert.Equal(Preview(form), IO.File.ReadAllText(path))
+            SaveAs(form, "Esporta coordinate CSV", path)
+            Assert.StartsWith("X;Y;Z", IO.File.ReadAllText(path))
+        End Using
+        IO.File.Delete(path)
+    End Sub
 End Class
 
 Public Class CncGeneratorTests

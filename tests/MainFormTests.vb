@@ -79,4 +79,18 @@ Public Class MainFormTests
         Press(form, "Esempio")
         Assert.Equal({"A", "B", "C"}, Codes())
     End Sub
+
+    <Fact>
+    Public Sub EsportaCsv_WritesThePlanAndReportsALockedFile()
+        Dim path = IO.Path.GetTempFileName()
+        Press(form, "Ottimizza")
+        Using locked As New IO.FileStream(path, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None)
+            Assert.Contains("Esporta CSV", SaveAs(form, "Esporta CSV", path))
+        End Using
+        SaveAs(form, "Esporta CSV", path)
+        Dim lines = IO.File.ReadAllLines(path)
+        IO.File.Delete(path)
+        Assert.Equal("Pannello;Codice;X_mm;Y_mm;Larghezza_mm;Altezza_mm;Ruotato", lines(0))
+        Assert.Equal(10, lines.Length)
+    End Sub
 End Class

@@ -18,6 +18,28 @@ Module Ui
         Application.DoEvents()
     End Sub
 
+    ''' <summary>
+    ''' Presses a button that asks for a file, answers the file dialog with the path and each message
+    ''' box with its default button, and gives the captions of the message boxes.
+    ''' </summary>
+    Function SaveAs(root As Control, caption As String, path As String) As List(Of String)
+        Dim captions As New List(Of String)()
+        Using answer As New Timer() With {.Interval = 100}
+            AddHandler answer.Tick,
+                Sub()
+                    Dim shown = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Modal)
+                    If shown Is Nothing Then Return
+                    Dim name = Find(Of ComboBox)(shown, Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).SingleOrDefault()
+                    If name Is Nothing Then captions.Add(shown.Text) Else name.Text = path
+                    ' Clicked after the tick returns, since a timer does not tick again inside its own handler.
+                    shown.BeginInvoke(New MethodInvoker(AddressOf shown.AcceptButton.PerformClick))
+                End Sub
+            answer.Start()
+            Press(root, caption)
+        End Using
+        Return captions
+    End Function
+
     Function Message(run As Action) As String
         Return Assert.Throws(Of ArgumentException)(run).Message
     End Function
