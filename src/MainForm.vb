@@ -194,7 +194,7 @@ Public Class MainForm
                     .Code = If(String.IsNullOrWhiteSpace(values(0)), "P" & (row.Index + 1).ToString(), values(0)),
                     .Width = ParseNumber(values(1), "larghezza riga " & (row.Index + 1)),
                     .Height = ParseNumber(values(2), "altezza riga " & (row.Index + 1)),
-                    .Number = q})
+                    .Quantity = q})
             Next
 
             ' Only raises values, never lowers them, and writes them back to the boxes. Example: a

@@ -10,7 +10,7 @@ Public NotInheritable Class Optimizer
             Throw New ArgumentException("Dimensioni del pannello, margini o spessore di taglio non validi.")
         End If
         If pieces.Count = 0 Then Throw New ArgumentException("Inserire almeno un sottopannello.")
-        If pieces.Any(Function(p) p.Width <= 0 OrElse p.Height <= 0 OrElse p.Number <= 0) Then
+        If pieces.Any(Function(p) p.Width <= 0 OrElse p.Height <= 0 OrElse p.Quantity <= 0) Then
             Throw New ArgumentException("Dimensioni o quantità dei sottopannelli non valide.")
         End If
         ' Rejected only if the piece fits the usable area in neither orientation; e.g. usable
@@ -20,15 +20,15 @@ Public NotInheritable Class Optimizer
             Throw New ArgumentException("Almeno un sottopannello non entra nella lastra, neppure ruotandolo.")
         End If
         ' Quantities are summed as Long so large counts cannot overflow Integer.
-        If pieces.Sum(Function(p) CLng(p.Number)) > 10000L Then
+        If pieces.Sum(Function(p) CLng(p.Quantity)) > 10000L Then
             Throw New ArgumentException("Massimo 10.000 pezzi per elaborazione.")
         End If
 
-        ' Each unit becomes its own piece with Number 1, so copies are placed separately.
+        ' Each unit becomes its own piece with Quantity 1, so copies are placed separately.
         Dim expanded As New List(Of Piece)()
         For Each p In pieces
-            For i = 1 To p.Number
-                expanded.Add(New Piece() With {.Code = p.Code, .Width = p.Width, .Height = p.Height, .Number = 1})
+            For i = 1 To p.Quantity
+                expanded.Add(New Piece() With {.Code = p.Code, .Width = p.Width, .Height = p.Height, .Quantity = 1})
             Next
         Next
 

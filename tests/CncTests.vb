@@ -22,7 +22,7 @@ Public Class CncFormTests
     <Fact>
     Public Sub ChoosingAnotherSheet_DiscardsThePath()
         Dim pieces = ExamplePieces()
-        pieces(0).Number = 10
+        pieces(0).Quantity = 10
         Using form As New CncForm(Optimizer.Run(pieces, 2000, 1000, 3, 1.5), 3)
             form.Show()
             Press(form, "Genera percorsi")

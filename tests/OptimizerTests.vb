@@ -1,8 +1,8 @@
 Public Class OptimizerTests
     Private Const Tolerance As Double = 0.000001
 
-    Private Shared Function One(width As Double, height As Double, Optional number As Integer = 1) As List(Of Piece)
-        Return New List(Of Piece) From {New Piece With {.Code = "X", .Width = width, .Height = height, .Number = number}}
+    Private Shared Function One(width As Double, height As Double, Optional quantity As Integer = 1) As List(Of Piece)
+        Return New List(Of Piece) From {New Piece With {.Code = "X", .Width = width, .Height = height, .Quantity = quantity}}
     End Function
 
     <Fact>

@@ -46,8 +46,8 @@ Module Ui
 
     Function ExamplePieces() As List(Of Piece)
         Return New List(Of Piece) From {
-            New Piece With {.Code = "A", .Width = 600, .Height = 400, .Number = 2},
-            New Piece With {.Code = "B", .Width = 500, .Height = 300, .Number = 3},
-            New Piece With {.Code = "C", .Width = 300, .Height = 200, .Number = 4}}
+            New Piece With {.Code = "A", .Width = 600, .Height = 400, .Quantity = 2},
+            New Piece With {.Code = "B", .Width = 500, .Height = 300, .Quantity = 3},
+            New Piece With {.Code = "C", .Width = 300, .Height = 200, .Quantity = 4}}
     End Function
 End Module
